@@ -1,0 +1,418 @@
+Imports System.Drawing
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports System.Data.OleDb
+Imports System.Data.SqlClient
+Imports System.Collections.Generic
+Imports System.Configuration
+
+Partial Class Graph_UPS_Latest
+    Inherits System.Web.UI.Page
+
+    Dim NodeDescList As New List(Of String) 'Contains the Node Description List
+    Dim ReadingNodeIDs As List(Of Integer) = Nothing 'Contains the NodeIDs that have readings
+
+    ''' <summary>
+    ''' FillNodeList runs on every request, postbacks included.
+    ''' </summary>
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+
+        FillNodeList()
+
+
+    End Sub
+
+    ''' <summary>
+    ''' Lists every node whose text contains "BAT", then derives distinct bank and string names from
+    ''' those descriptions.
+    ''' </summary>
+    Private Sub FillNodeList()
+
+        Dim SqlConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
+        Dim NodeDescription As String = ""
+        Dim sql As String
+
+        sql = ""
+        sql = "SELECT [NodeID],[description] FROM [WGRData].[dbo].[Nodesettings]"
+        Try
+            Using SqlConnection As New SqlConnection(SqlConnectionString)
+                SqlConnection.Open()
+                Dim myCommand As SqlCommand = New SqlCommand(sql, SqlConnection)
+                Dim myDataReader As SqlDataReader
+                myDataReader = myCommand.ExecuteReader()
+                ' The Return inside the Using still closes the connection; the bank and string
+                ' lists stay empty.
+                If Not myDataReader.HasRows Then
+                    Return
+                End If
+                While myDataReader.Read()
+                    NodeDescription = myDataReader(0) & "-" & myDataReader(1)
+                    ' The match is case-sensitive and runs on the combined "ID-description" text.
+                    If NodeDescription.Contains("BAT") Then
+                        Battery_DropDownList.Items.Add(NodeDescription)
+                        ' Only the description is kept, without the node ID, for the bank and
+                        ' string split below.
+                        NodeDescList.Add(myDataReader(1))
+                    End If
+                End While
+                SqlConnection.Close()
+            End Using
+            For i = 0 To NodeDescList.Count - 1
+                Dim NodeDescStr As String = NodeDescList(i)
+                ' The first underscore-separated part is the bank and the second the string, e.g.
+                ' "B1_S2_C3" gives bank "B1" and string "S2". A description with no underscore
+                ' throws at tmparrList(1), and the empty Catch then ends the loop, leaving the
+                ' remaining banks and strings out.
+                Dim tmparrList As String() = NodeDescStr.Split("_")
+                Dim Banktmplistitem As ListItem = New ListItem(tmparrList(0))
+                ' ListItem equality compares text and value, which are the same text here, so a
+                ' bank already listed is not added again.
+                If Not Bank_DropDownList.Items.Contains(Banktmplistitem) Then
+                    Bank_DropDownList.Items.Add(tmparrList(0))
+                End If
+                Dim Stringtmplistitem As ListItem = New ListItem(tmparrList(1))
+                If Not String_DropDownList.Items.Contains(Stringtmplistitem) Then
+                    String_DropDownList.Items.Add(tmparrList(1))
+                End If
+            Next
+
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' Adds one series per entered node to Chart1, plotting Reading1 from that node's newest row.
+    ''' </summary>
+    Private Sub AddNodeVoltage()
+
+
+        Dim SqlConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
+        Dim mysqlstringtmp As String = ""
+        Dim tmptimeint As Integer = 0
+        ' This call sits outside the Try; when it returns Nothing, nodelist.Count throws inside
+        ' the Try and the chart is left with no series.
+        Dim nodelist As List(Of Integer) = GetNodeList(SelectedNodeID_TextBox.Text)
+        Dim i As Integer = 0
+        Dim j As Integer = 0
+        Dim CurrentSQLConnection As SqlConnection = Nothing
+        Dim tempcummdt As New Dictionary(Of DateTime, Double)
+
+
+        Try
+            Dim tmpString As String = ""
+            CurrentSQLConnection = New SqlConnection(SqlConnectionString)
+            CurrentSQLConnection.Open()
+
+            For i = 0 To nodelist.Count - 1
+
+                j = nodelist(i)
+                ' tmptableUPS1 is an ordinary table, not a #temp table, so each query drops and
+                ' rebuilds it from every node's latest timestamp before the join picks out node j;
+                ' all three charts share it.
+                mysqlstringtmp = "IF EXISTS(SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'tmptableUPS1') "
+                mysqlstringtmp = mysqlstringtmp & " DROP TABLE tmptableUPS1 "
+                mysqlstringtmp = mysqlstringtmp & "SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] into tmptableUPS1 FROM dbo.WTRReadings GROUP BY NodeID "
+                mysqlstringtmp = mysqlstringtmp & "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading1, Nodesettings.Description from tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
+                mysqlstringtmp = mysqlstringtmp & " and dbo.WTRReadings.TimeStamp = tmptableUPS1.timestamp LEFT JOIN Nodesettings on Nodesettings.NodeID=tmptableUPS1.NodeID where WTRReadings.NodeID=" & j
+                Dim seriesinchartstring As String = "NodeID " & j
+                Dim myCommand As SqlCommand = New SqlCommand(mysqlstringtmp, CurrentSQLConnection)
+                Dim myDataReader As SqlDataReader
+                myDataReader = myCommand.ExecuteReader()
+                ' A node with no latest reading gets no series, so its ID never shows in the
+                ' legend.
+                If Not myDataReader.HasRows Then
+                    myDataReader.Close()
+                    myCommand = Nothing
+                    Continue For
+                End If
+                ' GetNodeList drops repeated IDs, so each series name is added once per chart.
+                Chart1.Series.Add(seriesinchartstring)
+                Dim datavaluecummint As Integer = 0
+                Dim datavaluevalueint As Integer = 0
+                tmptimeint = 100
+
+                While myDataReader.Read()
+                    ' The description comes from a LEFT JOIN and is NULL for a node missing from
+                    ' Nodesettings.
+                    If Not IsDBNull(myDataReader(3)) Then
+                        tmpString = CStr(myDataReader(3))
+                    End If
+                    ' X is the node ID, not the time, so each node is one point at its own ID; Y
+                    ' goes into an Integer, so a reading of 12.6 plots as 13 and 12.5 as 12.
+                    datavaluecummint = myDataReader(0)
+                    datavaluevalueint = myDataReader(2)
+                    Chart1.Series(seriesinchartstring).Points.AddXY(datavaluecummint, datavaluevalueint)
+                End While
+
+                Dim dispOpt As Boolean = True
+                Chart1.Series(seriesinchartstring).Type = CType(8, Dundas.Charting.WebControl.SeriesChartType)
+                CType(Chart1.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).LegendText = j & "-" & tmpString
+                CType(Chart1.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).BorderWidth = 1
+                If dispOpt Then
+                    CType(Chart1.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
+                End If
+
+
+                myDataReader.Close()
+                myCommand = Nothing
+
+            Next
+
+            CurrentSQLConnection.Close()
+
+        Catch ex As Exception
+            If CurrentSQLConnection IsNot Nothing Then
+                CurrentSQLConnection.Close()
+            End If
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Same as AddNodeVoltage, but plots Reading2 on Chart2.
+    ''' </summary>
+    Private Sub AddNodeTemperature()
+
+
+        Dim SqlConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
+        Dim mysqlstringtmp As String = ""
+        Dim tmptimeint As Integer = 0
+        Dim nodelist As List(Of Integer) = GetNodeList(SelectedNodeID_TextBox.Text)
+        Dim i As Integer = 0
+        Dim j As Integer = 0
+        Dim CurrentSQLConnection As SqlConnection = Nothing
+        Dim tempcummdt As New Dictionary(Of DateTime, Double)
+
+
+        Try
+            Dim tmpString As String = ""
+            CurrentSQLConnection = New SqlConnection(SqlConnectionString)
+            CurrentSQLConnection.Open()
+
+            For i = 0 To nodelist.Count - 1
+
+                j = nodelist(i)
+                mysqlstringtmp = "IF EXISTS(SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'tmptableUPS1') "
+                mysqlstringtmp = mysqlstringtmp & " DROP TABLE tmptableUPS1 "
+                mysqlstringtmp = mysqlstringtmp & "SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] into tmptableUPS1 FROM dbo.WTRReadings GROUP BY NodeID "
+                mysqlstringtmp = mysqlstringtmp & "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading2, Nodesettings.Description from tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
+                mysqlstringtmp = mysqlstringtmp & " and dbo.WTRReadings.TimeStamp = tmptableUPS1.timestamp LEFT JOIN Nodesettings on Nodesettings.NodeID=tmptableUPS1.NodeID where WTRReadings.NodeID=" & j
+                Dim seriesinchartstring As String = "NodeID " & j
+                Dim myCommand As SqlCommand = New SqlCommand(mysqlstringtmp, CurrentSQLConnection)
+                Dim myDataReader As SqlDataReader
+                myDataReader = myCommand.ExecuteReader()
+                If Not myDataReader.HasRows Then
+                    myDataReader.Close()
+                    myCommand = Nothing
+                    Continue For
+                End If
+                Chart2.Series.Add(seriesinchartstring)
+                Dim datavaluecummint As Integer = 0
+                Dim datavaluevalueint As Integer = 0
+                tmptimeint = 100
+
+                While myDataReader.Read()
+                    If Not IsDBNull(myDataReader(3)) Then
+                        tmpString = CStr(myDataReader(3))
+                    End If
+                    datavaluecummint = myDataReader(0)
+                    datavaluevalueint = myDataReader(2)
+                    Chart2.Series(seriesinchartstring).Points.AddXY(datavaluecummint, datavaluevalueint)
+                End While
+
+                Dim dispOpt As Boolean = True
+                Chart2.Series(seriesinchartstring).Type = CType(8, Dundas.Charting.WebControl.SeriesChartType)
+                CType(Chart2.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).LegendText = j & "-" & tmpString
+                CType(Chart2.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).BorderWidth = 1
+                If dispOpt Then
+                    CType(Chart2.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
+                End If
+
+
+                myDataReader.Close()
+                myCommand = Nothing
+
+            Next
+
+
+            CurrentSQLConnection.Close()
+
+        Catch ex As Exception
+            If CurrentSQLConnection IsNot Nothing Then
+                CurrentSQLConnection.Close()
+            End If
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Same as AddNodeVoltage, but plots Reading3 on Chart3.
+    ''' </summary>
+    Private Sub AddNodeResistance()
+
+
+        Dim SqlConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
+        Dim mysqlstringtmp As String = ""
+        Dim tmptimeint As Integer = 0
+        Dim nodelist As List(Of Integer) = GetNodeList(SelectedNodeID_TextBox.Text)
+        Dim i As Integer = 0
+        Dim j As Integer = 0
+        Dim CurrentSQLConnection As SqlConnection = Nothing
+        Dim tempcummdt As New Dictionary(Of DateTime, Double)
+
+
+        Try
+            Dim tmpString As String = ""
+            CurrentSQLConnection = New SqlConnection(SqlConnectionString)
+            CurrentSQLConnection.Open()
+
+            For i = 0 To nodelist.Count - 1
+
+                j = nodelist(i)
+                mysqlstringtmp = "IF EXISTS(SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'tmptableUPS1') "
+                mysqlstringtmp = mysqlstringtmp & " DROP TABLE tmptableUPS1 "
+                mysqlstringtmp = mysqlstringtmp & "SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] into tmptableUPS1 FROM dbo.WTRReadings GROUP BY NodeID "
+                mysqlstringtmp = mysqlstringtmp & "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading3, Nodesettings.Description from tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
+                mysqlstringtmp = mysqlstringtmp & " and dbo.WTRReadings.TimeStamp = tmptableUPS1.timestamp LEFT JOIN Nodesettings on Nodesettings.NodeID=tmptableUPS1.NodeID where WTRReadings.NodeID=" & j
+                Dim seriesinchartstring As String = "NodeID " & j
+                Dim myCommand As SqlCommand = New SqlCommand(mysqlstringtmp, CurrentSQLConnection)
+                Dim myDataReader As SqlDataReader
+                myDataReader = myCommand.ExecuteReader()
+                If Not myDataReader.HasRows Then
+                    myDataReader.Close()
+                    myCommand = Nothing
+                    Continue For
+                End If
+                Chart3.Series.Add(seriesinchartstring)
+                Dim datavaluecummint As Integer = 0
+                Dim datavaluevalueint As Integer = 0
+                tmptimeint = 100
+
+                While myDataReader.Read()
+                    If Not IsDBNull(myDataReader(3)) Then
+                        tmpString = CStr(myDataReader(3))
+                    End If
+                    datavaluecummint = myDataReader(0)
+                    datavaluevalueint = myDataReader(2)
+                    Chart3.Series(seriesinchartstring).Points.AddXY(datavaluecummint, datavaluevalueint)
+                End While
+
+                Dim dispOpt As Boolean = True
+                If tmptimeint < 3000 Then
+                    Chart3.Series(seriesinchartstring).Type = CType(8, Dundas.Charting.WebControl.SeriesChartType)
+                    CType(Chart3.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).LegendText = j & "-" & tmpString
+                    CType(Chart3.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).BorderWidth = 1
+                    If dispOpt Then
+                        CType(Chart3.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
+                    End If
+                End If
+
+
+                myDataReader.Close()
+                myCommand = Nothing
+
+            Next
+
+
+            CurrentSQLConnection.Close()
+
+        Catch ex As Exception
+            If CurrentSQLConnection IsNot Nothing Then
+                CurrentSQLConnection.Close()
+            End If
+        End Try
+    End Sub
+
+    Protected Sub Show_Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Show_Button.Click
+        ' Only Chart1 is cleared and has its view reset here.
+        ClearAllGraph()
+        ResetGraph()
+        AddNodeVoltage()
+        AddNodeResistance()
+        AddNodeTemperature()
+    End Sub
+
+    Private Sub ClearAllGraph()
+        ' The bound is fixed before the loop and index 0 is always removed, so every series goes;
+        ' removing at i would skip every other one.
+        For i = 0 To Chart1.Series.Count - 1
+            Chart1.Series.RemoveAt(0)
+        Next
+    End Sub
+
+    Private Sub ResetGraph()
+        ' NaN drops any zoom or scroll view so both axes show the full data range again.
+        CType(Chart1.ChartAreas("Default").AxisX, Dundas.Charting.WebControl.AxisScale).View.Position = Double.NaN
+        CType(Chart1.ChartAreas("Default").AxisX, Dundas.Charting.WebControl.AxisScale).View.Size = Double.NaN
+
+        CType(Chart1.ChartAreas("Default").AxisY, Dundas.Charting.WebControl.AxisScale).View.Position = Double.NaN
+        CType(Chart1.ChartAreas("Default").AxisY, Dundas.Charting.WebControl.AxisScale).View.Size = Double.NaN
+    End Sub
+
+    ''' <summary>
+    ''' Takes comma-separated IDs and "start-end" ranges, e.g. "3,10-12,3" gives 3 then the reading
+    ''' IDs from 10 to 12, with the second 3 dropped. An empty string gives an empty list; any part
+    ''' that is not a number, such as a negative ID or a range with no end, makes the whole result
+    ''' Nothing.
+    ''' </summary>
+    Public Function GetNodeList(NodeString As String) As List(Of Integer)
+        Dim SelectedNodeIDList As New List(Of Integer)
+        Try
+            If NodeString.Contains(",") Then
+                Dim StringWithComma As String() = NodeString.Split(",")
+                Dim i As Integer = 0
+                For i = 0 To StringWithComma.Length - 1
+                    If StringWithComma(i).Contains("-") Then
+                        Dim arrangelist As String() = StringWithComma(i).Split("-")
+                        ' Only the first two parts are used, so "1-5-9" is the range 1 to 5; a
+                        ' start above the end adds nothing.
+                        AddNodeRange(SelectedNodeIDList, CInt(arrangelist(0)), CInt(arrangelist(1)))
+                    ElseIf Not StringWithComma(i) = "" Then
+                        If Not SelectedNodeIDList.Contains(CInt(StringWithComma(i))) Then SelectedNodeIDList.Add(CInt(StringWithComma(i)))
+                    End If
+                Next
+            ElseIf NodeString.Contains("-") Then
+                Dim arrangelist As String() = NodeString.Split("-")
+                AddNodeRange(SelectedNodeIDList, CInt(arrangelist(0)), CInt(arrangelist(1)))
+            ElseIf Not NodeString = "" Then
+                ' A lone ID is added whether or not it has readings; the chart methods then skip
+                ' it.
+                SelectedNodeIDList.Add(CInt(NodeString))
+            End If
+        Catch ex As Exception
+            Return Nothing
+        End Try
+
+        Return SelectedNodeIDList
+    End Function
+
+    ''' <summary>
+    ''' A range only admits node IDs that have at least one reading, so "5-8" with readings for 5
+    ''' and 7 adds just 5 and 7. The work depends on how many reading IDs exist, not on how wide the
+    ''' range is.
+    ''' </summary>
+    Private Sub AddNodeRange(ByVal SelectedNodeIDList As List(Of Integer), ByVal RangeStart As Integer, ByVal RangeEnd As Integer)
+        ' The ID list is read once per page instance and reused by all three chart calls; a
+        ' database error here makes GetNodeList return Nothing.
+        If ReadingNodeIDs Is Nothing Then
+            Dim ids As New List(Of Integer)
+            Using conn As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString)
+                conn.Open()
+                Using cmd As New SqlCommand("SELECT DISTINCT NodeID FROM dbo.WTRReadings WHERE NodeID IS NOT NULL", conn)
+                    Using reader As SqlDataReader = cmd.ExecuteReader()
+                        While reader.Read()
+                            ids.Add(CInt(reader(0)))
+                        End While
+                    End Using
+                End Using
+            End Using
+            ' Sorting makes the members of a range arrive in ascending ID order.
+            ids.Sort()
+            ReadingNodeIDs = ids
+        End If
+        For Each id As Integer In ReadingNodeIDs
+            If id >= RangeStart AndAlso id <= RangeEnd AndAlso Not SelectedNodeIDList.Contains(id) Then SelectedNodeIDList.Add(id)
+        Next
+    End Sub
+End Class
