@@ -13,8 +13,8 @@ Partial Class Graph_Freezer
         If Not (Page.IsPostBack) Then
             StartDT_TextBox.Text = Now.AddHours(-2)
             EndDT_TextBox.Text = Now
-            FillNodeList()
         End If
+        FillNodeList()
         Chart1.AJAXZoomEnabled = True
         Chart2.AJAXZoomEnabled = True
         Chart3.AJAXZoomEnabled = True
@@ -735,7 +735,8 @@ Partial Class Graph_Freezer
     End Function
 
     Private Sub FillNodeList()
-        StartNodeID_DropDownList.Items.Clear()
+        ' On a postback the device list keeps its items and posted selection; only the dictionaries are filled again.
+        If Not IsPostBack Then StartNodeID_DropDownList.Items.Clear()
         Dim WGRDataConnectionString As String
         WGRDataConnectionString = ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString()
 
@@ -756,7 +757,7 @@ Partial Class Graph_Freezer
                 While Reader.Read()
                     If Reader(0) = Reader(2) Then
                         name = Reader(0) & "-" & Reader(1)
-                        StartNodeID_DropDownList.Items.Add(name)
+                        If Not IsPostBack Then StartNodeID_DropDownList.Items.Add(name)
                         Device_Description.Add(Reader.Item(0), Reader.Item(1))
                     End If
                     Device_NodeID.Add(Reader.Item(2), Reader.Item(0))
@@ -827,15 +828,16 @@ Partial Class Graph_Freezer
             If (ChartNumber > -1) Then
                 Chart1.Series.RemoveAt(ChartNumber)
             End If
-            ChartNumber = ContainsSeriesForChart2(SeriesName)
+            ' Chart2 to Chart4 name their series NodeID+1 to NodeID+3 (AddNode_CS2, AddNode_TC, AddNode_DS).
+            ChartNumber = ContainsSeriesForChart2("NodeID " & j + 1)
             If (ChartNumber > -1) Then
                 Chart2.Series.RemoveAt(ChartNumber)
             End If
-            ChartNumber = ContainsSeriesForChart3(SeriesName)
+            ChartNumber = ContainsSeriesForChart3("NodeID " & j + 2)
             If (ChartNumber > -1) Then
                 Chart3.Series.RemoveAt(ChartNumber)
             End If
-            ChartNumber = ContainsSeriesForChart4(SeriesName)
+            ChartNumber = ContainsSeriesForChart4("NodeID " & j + 3)
             If (ChartNumber > -1) Then
                 Chart4.Series.RemoveAt(ChartNumber)
             End If

@@ -11,7 +11,7 @@ Partial Class Graph_UPS_Latest
     Inherits System.Web.UI.Page
 
     Dim NodeDescList As New List(Of String) 'Contains the Node Description List
-    Dim ReadingNodeIDs As List(Of Integer) = Nothing 'Contains the NodeIDs that have readings
+    Private globalObject As New CGlobal 'Reads the entered node list (GetNodeList)
 
     ''' <summary>
     ''' FillNodeList runs on every request, postbacks included.
@@ -94,7 +94,7 @@ Partial Class Graph_UPS_Latest
         Dim tmptimeint As Integer = 0
         ' This call sits outside the Try; when it returns Nothing, nodelist.Count throws inside
         ' the Try and the chart is left with no series.
-        Dim nodelist As List(Of Integer) = GetNodeList(SelectedNodeID_TextBox.Text)
+        Dim nodelist As List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
         Dim i As Integer = 0
         Dim j As Integer = 0
         Dim CurrentSQLConnection As SqlConnection = Nothing
@@ -179,7 +179,7 @@ Partial Class Graph_UPS_Latest
         Dim SqlConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
         Dim mysqlstringtmp As String = ""
         Dim tmptimeint As Integer = 0
-        Dim nodelist As List(Of Integer) = GetNodeList(SelectedNodeID_TextBox.Text)
+        Dim nodelist As List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
         Dim i As Integer = 0
         Dim j As Integer = 0
         Dim CurrentSQLConnection As SqlConnection = Nothing
@@ -255,7 +255,7 @@ Partial Class Graph_UPS_Latest
         Dim SqlConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
         Dim mysqlstringtmp As String = ""
         Dim tmptimeint As Integer = 0
-        Dim nodelist As List(Of Integer) = GetNodeList(SelectedNodeID_TextBox.Text)
+        Dim nodelist As List(Of Integer) = globalObject.GetNodeList(SelectedNodeID_TextBox.Text)
         Dim i As Integer = 0
         Dim j As Integer = 0
         Dim CurrentSQLConnection As SqlConnection = Nothing
@@ -350,69 +350,4 @@ Partial Class Graph_UPS_Latest
         CType(Chart1.ChartAreas("Default").AxisY, Dundas.Charting.WebControl.AxisScale).View.Size = Double.NaN
     End Sub
 
-    ''' <summary>
-    ''' Takes comma-separated IDs and "start-end" ranges, e.g. "3,10-12,3" gives 3 then the reading
-    ''' IDs from 10 to 12, with the second 3 dropped. An empty string gives an empty list; any part
-    ''' that is not a number, such as a negative ID or a range with no end, makes the whole result
-    ''' Nothing.
-    ''' </summary>
-    Public Function GetNodeList(NodeString As String) As List(Of Integer)
-        Dim SelectedNodeIDList As New List(Of Integer)
-        Try
-            If NodeString.Contains(",") Then
-                Dim StringWithComma As String() = NodeString.Split(",")
-                Dim i As Integer = 0
-                For i = 0 To StringWithComma.Length - 1
-                    If StringWithComma(i).Contains("-") Then
-                        Dim arrangelist As String() = StringWithComma(i).Split("-")
-                        ' Only the first two parts are used, so "1-5-9" is the range 1 to 5; a
-                        ' start above the end adds nothing.
-                        AddNodeRange(SelectedNodeIDList, CInt(arrangelist(0)), CInt(arrangelist(1)))
-                    ElseIf Not StringWithComma(i) = "" Then
-                        If Not SelectedNodeIDList.Contains(CInt(StringWithComma(i))) Then SelectedNodeIDList.Add(CInt(StringWithComma(i)))
-                    End If
-                Next
-            ElseIf NodeString.Contains("-") Then
-                Dim arrangelist As String() = NodeString.Split("-")
-                AddNodeRange(SelectedNodeIDList, CInt(arrangelist(0)), CInt(arrangelist(1)))
-            ElseIf Not NodeString = "" Then
-                ' A lone ID is added whether or not it has readings; the chart methods then skip
-                ' it.
-                SelectedNodeIDList.Add(CInt(NodeString))
-            End If
-        Catch ex As Exception
-            Return Nothing
-        End Try
-
-        Return SelectedNodeIDList
-    End Function
-
-    ''' <summary>
-    ''' A range only admits node IDs that have at least one reading, so "5-8" with readings for 5
-    ''' and 7 adds just 5 and 7. The work depends on how many reading IDs exist, not on how wide the
-    ''' range is.
-    ''' </summary>
-    Private Sub AddNodeRange(ByVal SelectedNodeIDList As List(Of Integer), ByVal RangeStart As Integer, ByVal RangeEnd As Integer)
-        ' The ID list is read once per page instance and reused by all three chart calls; a
-        ' database error here makes GetNodeList return Nothing.
-        If ReadingNodeIDs Is Nothing Then
-            Dim ids As New List(Of Integer)
-            Using conn As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString)
-                conn.Open()
-                Using cmd As New SqlCommand("SELECT DISTINCT NodeID FROM dbo.WTRReadings WHERE NodeID IS NOT NULL", conn)
-                    Using reader As SqlDataReader = cmd.ExecuteReader()
-                        While reader.Read()
-                            ids.Add(CInt(reader(0)))
-                        End While
-                    End Using
-                End Using
-            End Using
-            ' Sorting makes the members of a range arrive in ascending ID order.
-            ids.Sort()
-            ReadingNodeIDs = ids
-        End If
-        For Each id As Integer In ReadingNodeIDs
-            If id >= RangeStart AndAlso id <= RangeEnd AndAlso Not SelectedNodeIDList.Contains(id) Then SelectedNodeIDList.Add(id)
-        Next
-    End Sub
 End Class

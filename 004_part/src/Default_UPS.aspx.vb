@@ -21,6 +21,7 @@ Public Class Default_UPS
 
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
         If Not IsPostBack Then
+            FillNodeList()
         End If
     End Sub
 
@@ -53,6 +54,7 @@ Public Class Default_UPS
                     Buffer = myResults(0) & "-" & myResults(1)
                     If (Buffer.Contains("BAT")) Then
                         Battery_DropDownList.Items.Add(Buffer)
+                        NodeDescList.Add(myResults(1))
 
 
                     End If
