@@ -39,7 +39,12 @@ Namespace Dundas.Charting.WebControl
         All
     End Enum
 
+    Public Class ChartElement
+        Public Property Name As String = ""
+    End Class
+
     Public Class DataPointAttributes
+        Inherits ChartElement
         Public Property Color As Color
         Public Property MarkerColor As Color
         Public Property MarkerStyle As MarkerStyle
@@ -73,7 +78,6 @@ Namespace Dundas.Charting.WebControl
 
     Public Class Series
         Inherits DataPointAttributes
-        Public Property Name As String
         Public Property Enabled As Boolean = True
         Public Property Type As SeriesChartType
         Public Property XValueType As ChartValueTypes
@@ -81,7 +85,7 @@ Namespace Dundas.Charting.WebControl
     End Class
 
     Public Class SeriesCollection
-        Inherits Collection(Of Series)
+        Inherits ChartElementCollection(Of Series)
         Private Shared ReadOnly Palette As Color() = {Color.Blue, Color.Red, Color.Green, Color.DarkOrange, Color.Purple, Color.Teal, Color.Brown, Color.Magenta}
 
         Public Overloads Function Add(ByVal Name As String) As Series
@@ -89,19 +93,9 @@ Namespace Dundas.Charting.WebControl
             Add(NewSeries)
             Return NewSeries
         End Function
-
-        Default Public Overloads ReadOnly Property Item(ByVal Name As String) As Series
-            Get
-                Return Items.First(Function(s) s.Name = Name)
-            End Get
-        End Property
     End Class
 
-    Public Class ChartElement
-        Public Property Name As String = ""
-    End Class
-
-    ''' <summary>Chart areas and titles, by index or by name; the markup fills them.</summary>
+    ''' <summary>Series, chart areas and titles, by index or by name; the markup fills areas and titles.</summary>
     Public Class ChartElementCollection(Of T As ChartElement)
         Inherits Collection(Of T)
 
@@ -197,9 +191,10 @@ Namespace Dundas.Charting.WebControl
             Return Result
         End Function
 
+        ''' <summary>Writes the PNG through a managed stream, so that MONO_IOMAP maps a path with backslashes.</summary>
         Public Sub Save(ByVal Path As String)
-            Using Picture As Bitmap = Draw()
-                Picture.Save(Path, ImageFormat.Png)
+            Using Picture As Bitmap = Draw(), Png As New FileStream(Path, FileMode.Create)
+                Picture.Save(Png, ImageFormat.Png)
             End Using
         End Sub
 
