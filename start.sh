@@ -22,7 +22,7 @@ if [ -z "${DATA+set}" ]; then
     for m in $(seq 0 10 170); do
         t=$(date -d "-$m minutes" '+%Y-%m-%d %H:%M:%S.000')
         for d in 1 5; do
-            echo "INSERT INTO WTRReadings_EngValue VALUES ($d, '$t', 8.$((m % 7)), 12.$((m % 5)), 0, $((m / 10 % 2)), -7$((d + m % 3)).5);"
+            echo "INSERT INTO WTRReadings_EngValue VALUES ($d, '$t', $((d + 6)).$((m % 7)), 12.$((m % 5)), 0, $((m / 10 % 2)), -7$((d + m % 3)).5);"
             echo "INSERT INTO WTRReadings VALUES ($d, '$t', 8$((m % 7)), 12$((m % 5)), 0, $((m / 10 % 2)), -7$((d + m % 3))5);"
             echo "INSERT INTO Readings_EngValue VALUES ($d, '$t', 8.$((m % 7)));"
             echo "INSERT INTO Readings VALUES ($d, '$t', 8$((m % 7)));"
