@@ -1,12 +1,15 @@
 ' Part of the SQL Server stand-in (see Program.vb): writes the TDS tokens of a reply.
 Imports System.Globalization
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports System.Text
 Imports Mono.Data.Sqlite
 
 Public Class TokenWriter
     Private ReadOnly Data As New MemoryStream
     Private ReadOnly Writer As New BinaryWriter(Data, Encoding.Unicode)
+    Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
+    Private Shared ReadOnly DatePattern As New Regex("^\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2}(\.\d+)?$")
 
     Public Sub Bytes(ParamArray Values As Byte())
         Writer.Write(Values)
@@ -37,7 +40,7 @@ Public Class TokenWriter
                     End Sub)
         Token(&HE3, Sub()
                         Bytes(7, 5)
-                        Bytes(Collation())
+                        Bytes(Collation)
                         Bytes(0)
                     End Sub)
         Token(&HAD, Sub()
@@ -73,7 +76,7 @@ Public Class TokenWriter
     End Sub
 
     ''' <summary>COLMETADATA and the ROW tokens of one result; returns the row count.</summary>
-    Public Function Results(ByVal Reader As SqliteDataReader, ByVal ColumnType As Func(Of List(Of Object), Type, TypeCode)) As Long
+    Public Function Results(ByVal Reader As SqliteDataReader) As Long
         Dim Rows As New List(Of Object())
         While Reader.Read()
             Dim Row(Reader.FieldCount - 1) As Object
@@ -96,7 +99,7 @@ Public Class TokenWriter
                 Case TypeCode.DateTime : Bytes(&H6F, 8)
                 Case Else
                     Bytes(&HE7, &H40, &H1F)
-                    Bytes(Collation())
+                    Bytes(Collation)
             End Select
             Text(Reader.GetName(i))
         Next
@@ -128,8 +131,19 @@ Public Class TokenWriter
         Return Rows.Count
     End Function
 
-    Private Shared Function Collation() As Byte()
-        Return New Byte() {&H9, &H4, &HD0, &H0, &H34}
+    ''' <summary>
+    ''' The SQL Server type of a result column from its values: text that all reads as a stored date
+    ''' is a datetime, integers that fit are int, any fraction makes it float.
+    ''' </summary>
+    Private Shared Function ColumnType(ByVal Values As List(Of Object), ByVal Declared As Type) As TypeCode
+        If Values.Count = 0 Then Return If(Declared Is Nothing, TypeCode.String, Type.GetTypeCode(Declared))
+        If Values.All(Function(v) TypeOf v Is String AndAlso DatePattern.IsMatch(CStr(v))) Then Return TypeCode.DateTime
+        Dim Codes As TypeCode() = Values.Select(Function(v) Type.GetTypeCode(v.GetType())).Distinct().ToArray()
+        If Codes.All(Function(c) c = TypeCode.Int32 OrElse c = TypeCode.Int64) Then
+            Return If(Values.All(Function(v) Convert.ToInt64(v) >= Integer.MinValue AndAlso Convert.ToInt64(v) <= Integer.MaxValue), TypeCode.Int32, TypeCode.Int64)
+        End If
+        If Codes.All(Function(c) c = TypeCode.Int32 OrElse c = TypeCode.Int64 OrElse c = TypeCode.Double) Then Return TypeCode.Double
+        Return If(Codes.Length = 1 AndAlso (Codes(0) = TypeCode.Boolean OrElse Codes(0) = TypeCode.DateTime), Codes(0), TypeCode.String)
     End Function
 
     Public Function ToArray() As Byte()
