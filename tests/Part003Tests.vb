@@ -17,10 +17,15 @@ Public Class Part003Tests
         Assert.Equal({"B1", "B2", "B3"}, Graph.Options("Bank_DropDownList"))
         Assert.Equal({"S1", "S2"}, Graph.Options("String_DropDownList"))
 
-        Graph = Graph.Post("SelectedNodeID_TextBox", "3,10-12", "Show_Button", "Show")
+        For Show As Integer = 1 To 2
+            Graph = Graph.Post("SelectedNodeID_TextBox", "3,10-12", "Show_Button", "Show")
 
-        For Each Chart As String In {"Chart1", "Chart2", "Chart3"}
-            Assert.EndsWith("| Legend: 3-B1_S1_BAT1, 10-B1_S2_BAT1, 12-B2_S2_BAT2", Graph.Attr(Chart, "alt"))
+            For Each Chart As String In {"Chart1", "Chart2", "Chart3"}
+                Assert.EndsWith("| Legend: 3-B1_S1_BAT1, 10-B1_S2_BAT1, 12-B2_S2_BAT2", Graph.Attr(Chart, "alt"))
+            Next
+            Assert.Equal(Batteries.Select(Function(b) b.Key & "-" & b.Value), Graph.Options("Battery_DropDownList"))
+            Assert.Equal({"B1", "B2", "B3"}, Graph.Options("Bank_DropDownList"))
+            Assert.Equal({"S1", "S2"}, Graph.Options("String_DropDownList"))
         Next
     End Sub
 

@@ -5,9 +5,9 @@
 <body>
 <form id="form1" runat="server">
 <h2>UPS batteries: latest readings</h2>
-<asp:Label ID="Label1" runat="server" Text="Battery" /> <asp:DropDownList ID="Battery_DropDownList" runat="server" />
-<asp:Label ID="Label2" runat="server" Text="Bank" /> <asp:DropDownList ID="Bank_DropDownList" runat="server" />
-<asp:Label ID="Label3" runat="server" Text="String" /> <asp:DropDownList ID="String_DropDownList" runat="server" />
+<asp:Label ID="Label1" runat="server" Text="Battery" /> <asp:DropDownList ID="Battery_DropDownList" runat="server" EnableViewState="false" />
+<asp:Label ID="Label2" runat="server" Text="Bank" /> <asp:DropDownList ID="Bank_DropDownList" runat="server" EnableViewState="false" />
+<asp:Label ID="Label3" runat="server" Text="String" /> <asp:DropDownList ID="String_DropDownList" runat="server" EnableViewState="false" />
 <br />
 <asp:Label ID="Label4" runat="server" Text="Nodes (e.g. 3,10-12)" /> <asp:TextBox ID="SelectedNodeID_TextBox" runat="server" />
 <asp:Button ID="Show_Button" runat="server" Text="Show" />

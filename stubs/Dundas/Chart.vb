@@ -298,10 +298,11 @@ Namespace Dundas.Charting.WebControl
                     Dim Pixels As PointF() = Plotted.Points.Select(Function(p) Project(p)).ToArray()
                     Using Line As New Pen(Plotted.Color, Math.Max(1, Plotted.BorderWidth)), _
                           Marker As New SolidBrush(If(Plotted.MarkerColor.A = 0, Plotted.Color, Plotted.MarkerColor))
-                        g.SetClip(Plot)
+                        ' The clip reaches a marker's radius past the frame, so that a point on an axis end shows whole.
+                        Dim Size As Single = Math.Max(5, Plotted.MarkerSize)
+                        g.SetClip(RectangleF.Inflate(Plot, Size / 2 + 1, Size / 2 + 1))
                         If Plotted.Type = SeriesChartType.Line AndAlso Pixels.Length > 1 Then g.DrawLines(Line, Pixels)
                         If Plotted.Type <> SeriesChartType.Line OrElse Plotted.MarkerStyle <> MarkerStyle.None Then
-                            Dim Size As Single = Math.Max(5, Plotted.MarkerSize)
                             For Each Pixel As PointF In Pixels
                                 g.FillEllipse(Marker, Pixel.X - Size / 2, Pixel.Y - Size / 2, Size, Size)
                             Next
