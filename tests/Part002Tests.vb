@@ -1,6 +1,5 @@
 Imports System.Drawing
 Imports System.IO
-Imports System.Text.RegularExpressions
 Imports Xunit
 
 Public Class Part002Tests
@@ -42,21 +41,17 @@ Public Class Part002Tests
 
         Graph = Graph.Post("SelectedNodeID_TextBox", "1", "Remove_Button", "Remove")
         Assert.All(Legends(Graph), Sub(l) Assert.Equal(" Legend: 5-Freezer 5", l))
+
+        ' Auto scale off, then Update with the Min box left empty.
+        Graph = Graph.Post("AutoScale_CheckBox", "").Post("AutoScale_CheckBox", "", "Min_TextBox", "", "Update_Button", "Update")
+        Assert.All(Legends(Graph), Sub(l) Assert.Equal(" Legend: 1-Freezer 1", l))
     End Sub
 
     <Fact>
     Public Sub FreezerGraphs_AClickNamesThePointUnderIt()
         TwoFreezers(10)
         Dim Graph As Page = Plot("1")
-        Dim Png As String = Regex.Match(Graph.Html, "name=""Chart1""[^>]*base64,([^""]*)").Groups(1).Value
-        Dim Marker As Point = Nothing
-        Using Picture As New Bitmap(New MemoryStream(Convert.FromBase64String(Png)))
-            For x As Integer = Picture.Width - 1 To 0 Step -1
-                For y As Integer = 0 To Picture.Height - 1
-                    If Picture.GetPixel(x, y).ToArgb() = Color.Blue.ToArgb() Then Marker = New Point(x, y)
-                Next
-            Next
-        End Using
+        Dim Marker As Point = Graph.Pixel("Chart1", Color.Blue)
 
         Dim Clicked As Page = Graph.Post("Chart1.x", Marker.X.ToString(), "Chart1.y", Marker.Y.ToString())
         Assert.Matches("Selected Data Point=NodeID 1;.+; 8\.25 \|", Clicked.Attr("Chart1", "alt"))
@@ -68,10 +63,8 @@ Public Class Part002Tests
     <Fact>
     Public Sub FreezerGraphs_ImageRequestSavesChart1()
         TwoFreezers(10)
-        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
-        Directory.CreateDirectory(Folder)
-        Page.Open(Path & "?CR=1&SID=7&NID=1&FP=" & Folder & "&SD=" & Now.AddHours(-1).ToString("s") & "&ED=" & Now.ToString("s"))
-        Using Picture As New Bitmap(IO.Path.Combine(Folder, "NodeReading_7_1.png"))
+        Page.Open(Path & "?CR=1&SID=7&NID=1&FP=.&SD=" & Now.AddHours(-1).ToString("s") & "&ED=" & Now.ToString("s"))
+        Using Client As New Net.WebClient, Picture As New Bitmap(New MemoryStream(Client.DownloadData(BaseUrl & "NodeReading_7_1.png")))
             Assert.Equal(800, Picture.Width)
         End Using
     End Sub

@@ -1,6 +1,8 @@
 Imports System.Collections.Specialized
 Imports System.Configuration
 Imports System.Data.SqlClient
+Imports System.Drawing
+Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -111,6 +113,19 @@ Public Class Page
     Public Function Options(ByVal Id As String) As String()
         Dim List As String = Regex.Match(Html, "<select name=""" & Id & """.*?</select>", RegexOptions.Singleline).Value
         Return Regex.Matches(List, "value=""([^""]*)""").Cast(Of Match)().Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToArray()
+    End Function
+
+    ''' <summary>The leftmost pixel of this colour in the chart's picture, so a marker's and not its legend's.</summary>
+    Public Function Pixel(ByVal Chart As String, ByVal Colour As Color) As Point
+        Dim Png As String = Regex.Match(Html, "name=""" & Chart & """[^>]*base64,([^""]*)").Groups(1).Value
+        Using Picture As New Bitmap(New MemoryStream(Convert.FromBase64String(Png)))
+            For x As Integer = 0 To Picture.Width - 1
+                For y As Integer = 0 To Picture.Height - 1
+                    If Picture.GetPixel(x, y).ToArgb() = Colour.ToArgb() Then Return New Point(x, y)
+                Next
+            Next
+        End Using
+        Return Nothing
     End Function
 
     ''' <summary>The grid row whose first cell holds this text.</summary>

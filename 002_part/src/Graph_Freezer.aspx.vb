@@ -52,8 +52,10 @@ Partial Class Graph_Freezer
             Chart4.ChartAreas("Default").AxisY.Maximum = Double.NaN
             Chart4.ChartAreas("Default").AxisY.StartFromZero = False
         Else
-            Chart1.ChartAreas("Default").AxisY.Minimum = Min_TextBox.Text
-            Chart1.ChartAreas("Default").AxisY.Maximum = Max_TextBox.Text
+            ' An empty or unreadable box leaves that end of the axis to the data.
+            Dim AxisValue As Double
+            Chart1.ChartAreas("Default").AxisY.Minimum = If(Double.TryParse(Min_TextBox.Text, AxisValue), AxisValue, Double.NaN)
+            Chart1.ChartAreas("Default").AxisY.Maximum = If(Double.TryParse(Max_TextBox.Text, AxisValue), AxisValue, Double.NaN)
         End If
         Chart1.ChartAreas("Default").AxisY.IntervalType = Dundas.Charting.WebControl.DateTimeIntervalType.Number
         Chart1.ChartAreas("Default").AxisX.IntervalType = Dundas.Charting.WebControl.DateTimeIntervalType.Days
@@ -110,7 +112,11 @@ Partial Class Graph_Freezer
         If imageFileName.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) >= 0 Then
             Exit Sub
         End If
-        fullimagePath = FilePath & "\" & imageFileName
+        ' FP names a folder inside the application's folder; a path that leads out of it saves nothing.
+        fullimagePath = System.IO.Path.GetFullPath(System.IO.Path.Combine(Request.PhysicalApplicationPath, FilePath & "\" & imageFileName).Replace("\", System.IO.Path.DirectorySeparatorChar))
+        If Not fullimagePath.StartsWith(Request.PhysicalApplicationPath) Then
+            Exit Sub
+        End If
         Chart1.Save(fullimagePath)
 
     End Sub
@@ -232,7 +238,7 @@ Partial Class Graph_Freezer
                         If tooltip_Status = True Then
                             Chart1.Series(NodeSeriesName).ToolTip = "#SER;" & "\n" & "#VALX{g}," & "\n" & "#VALY{F2}"
                         End If
-                    ElseIf TotalRowCount > 3000 Then
+                    Else
                         Chart1.Series(NodeSeriesName).Type = Dundas.Charting.WebControl.SeriesChartType.Line
                         Chart1.Series(NodeSeriesName).ShadowOffset = 0
                         Chart1.ChartAreas("Default").AxisX.IntervalType = Dundas.Charting.WebControl.DateTimeIntervalType.Days
@@ -359,7 +365,7 @@ Partial Class Graph_Freezer
                         If tooltip_Status = True Then
                             Chart2.Series(NodeSeriesName).ToolTip = "#SER;" & "\n" & "#VALX{g}," & "\n" & "#VALY{F2}"
                         End If
-                    ElseIf TotalRowCount > 3000 Then
+                    Else
                         Chart2.Series(NodeSeriesName).Type = Dundas.Charting.WebControl.SeriesChartType.Line
                         Chart2.Series(NodeSeriesName).ShadowOffset = 0
                         Chart2.ChartAreas("Default").AxisX.IntervalType = Dundas.Charting.WebControl.DateTimeIntervalType.Days
@@ -487,7 +493,7 @@ Partial Class Graph_Freezer
                             Chart4.Series(NodeSeriesName).ToolTip = "#SER;" & "\n" & "#VALX{g}," & "\n" & "#VALY{F1}"
 
                         End If
-                    ElseIf TotalRowCount > 3000 Then
+                    Else
                         Chart4.Series(NodeSeriesName).Type = Dundas.Charting.WebControl.SeriesChartType.Line
                         Chart4.Series(NodeSeriesName).ShadowOffset = 0
                         Chart4.ChartAreas("Default").AxisX.IntervalType = Dundas.Charting.WebControl.DateTimeIntervalType.Days
@@ -614,7 +620,7 @@ Partial Class Graph_Freezer
                         If tooltip_Status = True Then
                             Chart3.Series(NodeSeriesName).ToolTip = "#SER;" & "\n" & "#VALX{g}," & "\n" & "#VALY{F1}"
                         End If
-                    ElseIf TotalRowCount > 3000 Then
+                    Else
                         Chart3.Series(NodeSeriesName).Type = Dundas.Charting.WebControl.SeriesChartType.Line
                         Chart3.Series(NodeSeriesName).ShadowOffset = 0
                         Chart3.ChartAreas("Default").AxisX.IntervalType = Dundas.Charting.WebControl.DateTimeIntervalType.Days
