@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports Xunit
 
 Public Class Part003Tests
@@ -8,7 +9,7 @@ Public Class Part003Tests
         Dim Batteries As New Dictionary(Of Integer, String) From {{3, "B1_S1_BAT1"}, {10, "B1_S2_BAT1"}, {11, "B2_S1_BAT1"}, {12, "B2_S2_BAT2"}, {14, "B3_S1_BAT1"}}
         For Each Battery As KeyValuePair(Of Integer, String) In Batteries
             Node("WGRData", Battery.Key, 0, Battery.Value)
-            If Battery.Key <> 11 Then Reading("WGRData", "WTRReadings", Battery.Key, Now, 13, 21, 0.02, 0, 0)
+            If Battery.Key <> 11 Then Reading("WGRData", "WTRReadings", Battery.Key, Now, 12 + Battery.Key / 10, 21, 0.02, 0, 0)
         Next
         Node("WGRData", 1, 1, "Freezer")
 
@@ -23,6 +24,8 @@ Public Class Part003Tests
             For Each Chart As String In {"Chart1", "Chart2", "Chart3"}
                 Assert.EndsWith("| Legend: 3-B1_S1_BAT1, 10-B1_S2_BAT1, 12-B2_S2_BAT2", Graph.Attr(Chart, "alt"))
             Next
+            ' Voltages 12.3, 13.0 and 13.2: node 10's point lies between the other two.
+            Assert.InRange(Graph.Pixel("Chart1", Color.Red).Y, Graph.Pixel("Chart1", Color.Green).Y + 5, Graph.Pixel("Chart1", Color.Blue).Y - 5)
             Assert.Equal(Batteries.Select(Function(b) b.Key & "-" & b.Value), Graph.Options("Battery_DropDownList"))
             Assert.Equal({"B1", "B2", "B3"}, Graph.Options("Bank_DropDownList"))
             Assert.Equal({"S1", "S2"}, Graph.Options("String_DropDownList"))

@@ -109,13 +109,12 @@ Partial Class Graph_UPS_Latest
             For i = 0 To nodelist.Count - 1
 
                 j = nodelist(i)
-                ' tmptableUPS1 is an ordinary table, not a #temp table, so each query drops and
-                ' rebuilds it from every node's latest timestamp before the join picks out node j;
-                ' all three charts share it.
-                mysqlstringtmp = "IF EXISTS(SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'tmptableUPS1') "
-                mysqlstringtmp = mysqlstringtmp & " DROP TABLE tmptableUPS1 "
-                mysqlstringtmp = mysqlstringtmp & "SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] into tmptableUPS1 FROM dbo.WTRReadings GROUP BY NodeID "
-                mysqlstringtmp = mysqlstringtmp & "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading1, Nodesettings.Description from tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
+                tmpString = ""
+                ' tmptableUPS1 is a derived table of every node's latest timestamp, built within
+                ' the query itself, so no other request can drop or rebuild it while the join picks
+                ' out node j.
+                mysqlstringtmp = "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading1, Nodesettings.Description "
+                mysqlstringtmp = mysqlstringtmp & "from (SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] FROM dbo.WTRReadings GROUP BY NodeID) tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
                 mysqlstringtmp = mysqlstringtmp & " and dbo.WTRReadings.TimeStamp = tmptableUPS1.timestamp LEFT JOIN Nodesettings on Nodesettings.NodeID=tmptableUPS1.NodeID where WTRReadings.NodeID=" & j
                 Dim seriesinchartstring As String = "NodeID " & j
                 Dim myCommand As SqlCommand = New SqlCommand(mysqlstringtmp, CurrentSQLConnection)
@@ -131,7 +130,7 @@ Partial Class Graph_UPS_Latest
                 ' GetNodeList drops repeated IDs, so each series name is added once per chart.
                 Chart1.Series.Add(seriesinchartstring)
                 Dim datavaluecummint As Integer = 0
-                Dim datavaluevalueint As Integer = 0
+                Dim datavaluevalueint As Double = 0
                 tmptimeint = 100
 
                 While myDataReader.Read()
@@ -140,8 +139,7 @@ Partial Class Graph_UPS_Latest
                     If Not IsDBNull(myDataReader(3)) Then
                         tmpString = CStr(myDataReader(3))
                     End If
-                    ' X is the node ID, not the time, so each node is one point at its own ID; Y
-                    ' goes into an Integer, so a reading of 12.6 plots as 13 and 12.5 as 12.
+                    ' X is the node ID, not the time, so each node is one point at its own ID.
                     datavaluecummint = myDataReader(0)
                     datavaluevalueint = myDataReader(2)
                     Chart1.Series(seriesinchartstring).Points.AddXY(datavaluecummint, datavaluevalueint)
@@ -194,10 +192,9 @@ Partial Class Graph_UPS_Latest
             For i = 0 To nodelist.Count - 1
 
                 j = nodelist(i)
-                mysqlstringtmp = "IF EXISTS(SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'tmptableUPS1') "
-                mysqlstringtmp = mysqlstringtmp & " DROP TABLE tmptableUPS1 "
-                mysqlstringtmp = mysqlstringtmp & "SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] into tmptableUPS1 FROM dbo.WTRReadings GROUP BY NodeID "
-                mysqlstringtmp = mysqlstringtmp & "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading2, Nodesettings.Description from tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
+                tmpString = ""
+                mysqlstringtmp = "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading2, Nodesettings.Description "
+                mysqlstringtmp = mysqlstringtmp & "from (SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] FROM dbo.WTRReadings GROUP BY NodeID) tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
                 mysqlstringtmp = mysqlstringtmp & " and dbo.WTRReadings.TimeStamp = tmptableUPS1.timestamp LEFT JOIN Nodesettings on Nodesettings.NodeID=tmptableUPS1.NodeID where WTRReadings.NodeID=" & j
                 Dim seriesinchartstring As String = "NodeID " & j
                 Dim myCommand As SqlCommand = New SqlCommand(mysqlstringtmp, CurrentSQLConnection)
@@ -210,7 +207,7 @@ Partial Class Graph_UPS_Latest
                 End If
                 Chart2.Series.Add(seriesinchartstring)
                 Dim datavaluecummint As Integer = 0
-                Dim datavaluevalueint As Integer = 0
+                Dim datavaluevalueint As Double = 0
                 tmptimeint = 100
 
                 While myDataReader.Read()
@@ -270,10 +267,9 @@ Partial Class Graph_UPS_Latest
             For i = 0 To nodelist.Count - 1
 
                 j = nodelist(i)
-                mysqlstringtmp = "IF EXISTS(SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'tmptableUPS1') "
-                mysqlstringtmp = mysqlstringtmp & " DROP TABLE tmptableUPS1 "
-                mysqlstringtmp = mysqlstringtmp & "SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] into tmptableUPS1 FROM dbo.WTRReadings GROUP BY NodeID "
-                mysqlstringtmp = mysqlstringtmp & "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading3, Nodesettings.Description from tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
+                tmpString = ""
+                mysqlstringtmp = "Select WTRReadings.NodeID, WTRReadings.TimeStamp, WTRReadings.Reading3, Nodesettings.Description "
+                mysqlstringtmp = mysqlstringtmp & "from (SELECT     NodeID, MAX([timestamp]) AS [TimeStamp] FROM dbo.WTRReadings GROUP BY NodeID) tmptableUPS1 INNER JOIN dbo.WTRReadings ON dbo.WTRReadings.NodeID = tmptableUPS1.NodeID"
                 mysqlstringtmp = mysqlstringtmp & " and dbo.WTRReadings.TimeStamp = tmptableUPS1.timestamp LEFT JOIN Nodesettings on Nodesettings.NodeID=tmptableUPS1.NodeID where WTRReadings.NodeID=" & j
                 Dim seriesinchartstring As String = "NodeID " & j
                 Dim myCommand As SqlCommand = New SqlCommand(mysqlstringtmp, CurrentSQLConnection)
@@ -286,7 +282,7 @@ Partial Class Graph_UPS_Latest
                 End If
                 Chart3.Series.Add(seriesinchartstring)
                 Dim datavaluecummint As Integer = 0
-                Dim datavaluevalueint As Integer = 0
+                Dim datavaluevalueint As Double = 0
                 tmptimeint = 100
 
                 While myDataReader.Read()
@@ -325,7 +321,7 @@ Partial Class Graph_UPS_Latest
     End Sub
 
     Protected Sub Show_Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Show_Button.Click
-        ' Only Chart1 is cleared and has its view reset here.
+        ' All three charts are cleared; only Chart1 has its view reset here.
         ClearAllGraph()
         ResetGraph()
         AddNodeVoltage()
@@ -338,6 +334,12 @@ Partial Class Graph_UPS_Latest
         ' removing at i would skip every other one.
         For i = 0 To Chart1.Series.Count - 1
             Chart1.Series.RemoveAt(0)
+        Next
+        For i = 0 To Chart2.Series.Count - 1
+            Chart2.Series.RemoveAt(0)
+        Next
+        For i = 0 To Chart3.Series.Count - 1
+            Chart3.Series.RemoveAt(0)
         Next
     End Sub
 
