@@ -5,7 +5,7 @@
 <body>
 <form id="form1" runat="server">
 <h2>Alarm reset</h2>
-<asp:Label ID="Label1" runat="server" Text="Clears the lower and upper control limit trips of every node." />
+<asp:Label ID="Label1" runat="server" EnableViewState="false" Text="Clears the lower and upper control limit trips of every node." />
 <asp:Button ID="Button1" runat="server" Text="Reset alarms" />
 <asp:GridView ID="GridView1" runat="server" DataSourceID="SqlDataSource1" />
 <asp:SqlDataSource ID="SqlDataSource1" runat="server" ConnectionString="<%$ ConnectionStrings:TALVITRADataConnectionString %>"

@@ -39,10 +39,11 @@ Public Class AlarmReset
                 myConnectioN.Close()
             End Using
         Catch ex As Exception
-            ' On failure the error goes only to the event log, and the grid below is still rebound
-            ' with the flags unchanged.
+            ' On failure the error goes to the event log and Label1 says so; the grid below is still
+            ' rebound with the flags unchanged.
             Dim MyGlobal As New CGlobal
             MyGlobal.WriteToEventLog(ex.Message, EventLogEntryType.Error)
+            Label1.Text = MyGlobal.Error_Message
         End Try
 
 

@@ -324,18 +324,18 @@ Partial Class Default_Freezer
         ' Start of the two-day window that the duplicate test looks at.
         Dim today As DateTime = Now.AddDays(-2)
         Dim enddate As DateTime = Now
+        Dim con As SqlConnection = Nothing
         Try
             ' This local list shadows the NodeList field and holds only node IDs.
             Dim NodeList As List(Of Integer) = globalObject.GetNodeIDListFromDB()
             Dim conStr As String = ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
             Dim strSQL As New System.Text.StringBuilder
             Dim i As Integer = 0
-            Dim con As SqlConnection
             con = New SqlConnection(conStr)
             For i = 0 To NodeList.Count - 1
                 ' Each node gets its own numbered @NodeID parameter, so the UNION ALL branches can
                 ' be bound separately. An empty node list builds an empty command, which fails on
-                ' execute and is logged below.
+                ' execute, closes the connection and is logged below.
                 strSQL.Append("select distinct TOP(2) count(*) datacount , nodeid, Reading  " & _
                             "from dbo.Readings_EngValue " & _
                             "where  timestamp between @StartDate and @EndDate " & _
@@ -370,6 +370,9 @@ Partial Class Default_Freezer
             End While
             con.Close()
         Catch ex As Exception
+            If con IsNot Nothing Then
+                con.Close()
+            End If
             globalObject.Log("GetDuplicateData() Error;" + ex.Message, "WGRWebApp", "Default.aspx.vb")
         End Try
     End Function
