@@ -129,8 +129,8 @@ Partial Class Graph_UPS_Latest
                 End If
                 ' GetNodeList drops repeated IDs, so each series name is added once per chart.
                 Chart1.Series.Add(seriesinchartstring)
-                Dim datavaluecummint As Integer = 0
-                Dim datavaluevalueint As Double = 0
+                Dim PointNodeID As Integer = 0
+                Dim PointReading As Double = 0
                 tmptimeint = 100
 
                 While myDataReader.Read()
@@ -140,17 +140,17 @@ Partial Class Graph_UPS_Latest
                         tmpString = CStr(myDataReader(3))
                     End If
                     ' X is the node ID, not the time, so each node is one point at its own ID.
-                    datavaluecummint = myDataReader(0)
-                    datavaluevalueint = myDataReader(2)
-                    Chart1.Series(seriesinchartstring).Points.AddXY(datavaluecummint, datavaluevalueint)
+                    PointNodeID = myDataReader(0)
+                    PointReading = myDataReader(2)
+                    Chart1.Series(seriesinchartstring).Points.AddXY(PointNodeID, PointReading)
                 End While
 
                 Dim dispOpt As Boolean = True
                 Chart1.Series(seriesinchartstring).Type = CType(8, Dundas.Charting.WebControl.SeriesChartType)
-                CType(Chart1.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).LegendText = j & "-" & tmpString
-                CType(Chart1.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).BorderWidth = 1
+                Chart1.Series(seriesinchartstring).LegendText = j & "-" & tmpString
+                Chart1.Series(seriesinchartstring).BorderWidth = 1
                 If dispOpt Then
-                    CType(Chart1.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
+                    Chart1.Series(seriesinchartstring).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
                 End If
 
 
@@ -206,25 +206,25 @@ Partial Class Graph_UPS_Latest
                     Continue For
                 End If
                 Chart2.Series.Add(seriesinchartstring)
-                Dim datavaluecummint As Integer = 0
-                Dim datavaluevalueint As Double = 0
+                Dim PointNodeID As Integer = 0
+                Dim PointReading As Double = 0
                 tmptimeint = 100
 
                 While myDataReader.Read()
                     If Not IsDBNull(myDataReader(3)) Then
                         tmpString = CStr(myDataReader(3))
                     End If
-                    datavaluecummint = myDataReader(0)
-                    datavaluevalueint = myDataReader(2)
-                    Chart2.Series(seriesinchartstring).Points.AddXY(datavaluecummint, datavaluevalueint)
+                    PointNodeID = myDataReader(0)
+                    PointReading = myDataReader(2)
+                    Chart2.Series(seriesinchartstring).Points.AddXY(PointNodeID, PointReading)
                 End While
 
                 Dim dispOpt As Boolean = True
                 Chart2.Series(seriesinchartstring).Type = CType(8, Dundas.Charting.WebControl.SeriesChartType)
-                CType(Chart2.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).LegendText = j & "-" & tmpString
-                CType(Chart2.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).BorderWidth = 1
+                Chart2.Series(seriesinchartstring).LegendText = j & "-" & tmpString
+                Chart2.Series(seriesinchartstring).BorderWidth = 1
                 If dispOpt Then
-                    CType(Chart2.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
+                    Chart2.Series(seriesinchartstring).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
                 End If
 
 
@@ -281,26 +281,26 @@ Partial Class Graph_UPS_Latest
                     Continue For
                 End If
                 Chart3.Series.Add(seriesinchartstring)
-                Dim datavaluecummint As Integer = 0
-                Dim datavaluevalueint As Double = 0
+                Dim PointNodeID As Integer = 0
+                Dim PointReading As Double = 0
                 tmptimeint = 100
 
                 While myDataReader.Read()
                     If Not IsDBNull(myDataReader(3)) Then
                         tmpString = CStr(myDataReader(3))
                     End If
-                    datavaluecummint = myDataReader(0)
-                    datavaluevalueint = myDataReader(2)
-                    Chart3.Series(seriesinchartstring).Points.AddXY(datavaluecummint, datavaluevalueint)
+                    PointNodeID = myDataReader(0)
+                    PointReading = myDataReader(2)
+                    Chart3.Series(seriesinchartstring).Points.AddXY(PointNodeID, PointReading)
                 End While
 
                 Dim dispOpt As Boolean = True
                 If tmptimeint < 3000 Then
                     Chart3.Series(seriesinchartstring).Type = CType(8, Dundas.Charting.WebControl.SeriesChartType)
-                    CType(Chart3.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).LegendText = j & "-" & tmpString
-                    CType(Chart3.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).BorderWidth = 1
+                    Chart3.Series(seriesinchartstring).LegendText = j & "-" & tmpString
+                    Chart3.Series(seriesinchartstring).BorderWidth = 1
                     If dispOpt Then
-                        CType(Chart3.Series(seriesinchartstring), Dundas.Charting.WebControl.DataPointAttributes).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
+                        Chart3.Series(seriesinchartstring).ToolTip = "#SER;\n#VALX{g},\n#VALY{F1}"
                     End If
                 End If
 
@@ -345,11 +345,11 @@ Partial Class Graph_UPS_Latest
 
     Private Sub ResetGraph()
         ' NaN drops any zoom or scroll view so both axes show the full data range again.
-        CType(Chart1.ChartAreas("Default").AxisX, Dundas.Charting.WebControl.AxisScale).View.Position = Double.NaN
-        CType(Chart1.ChartAreas("Default").AxisX, Dundas.Charting.WebControl.AxisScale).View.Size = Double.NaN
+        Chart1.ChartAreas("Default").AxisX.View.Position = Double.NaN
+        Chart1.ChartAreas("Default").AxisX.View.Size = Double.NaN
 
-        CType(Chart1.ChartAreas("Default").AxisY, Dundas.Charting.WebControl.AxisScale).View.Position = Double.NaN
-        CType(Chart1.ChartAreas("Default").AxisY, Dundas.Charting.WebControl.AxisScale).View.Size = Double.NaN
+        Chart1.ChartAreas("Default").AxisY.View.Position = Double.NaN
+        Chart1.ChartAreas("Default").AxisY.View.Size = Double.NaN
     End Sub
 
 End Class
