@@ -825,30 +825,30 @@ Partial Class Graph_Freezer
         Dim i As Integer
         Dim j As Integer
         Dim SeriesName As String = ""
-        Dim ChartNumber As Integer = -1
+        Dim SeriesIndex As Integer = -1
 
         For i = 0 To NodeList.Count - 1
             j = NodeList.Item(i)
             SeriesName = "NodeID " & j
-            ChartNumber = ContainsSeriesForChart1(SeriesName)
-            If (ChartNumber > -1) Then
-                Chart1.Series.RemoveAt(ChartNumber)
+            SeriesIndex = ContainsSeriesForChart1(SeriesName)
+            If (SeriesIndex > -1) Then
+                Chart1.Series.RemoveAt(SeriesIndex)
             End If
             ' Chart2 to Chart4 name their series NodeID+1 to NodeID+3 (AddNode_CS2, AddNode_TC, AddNode_DS).
-            ChartNumber = ContainsSeriesForChart2("NodeID " & j + 1)
-            If (ChartNumber > -1) Then
-                Chart2.Series.RemoveAt(ChartNumber)
+            SeriesIndex = ContainsSeriesForChart2("NodeID " & j + 1)
+            If (SeriesIndex > -1) Then
+                Chart2.Series.RemoveAt(SeriesIndex)
             End If
-            ChartNumber = ContainsSeriesForChart3("NodeID " & j + 2)
-            If (ChartNumber > -1) Then
-                Chart3.Series.RemoveAt(ChartNumber)
+            SeriesIndex = ContainsSeriesForChart3("NodeID " & j + 2)
+            If (SeriesIndex > -1) Then
+                Chart3.Series.RemoveAt(SeriesIndex)
             End If
-            ChartNumber = ContainsSeriesForChart4("NodeID " & j + 3)
-            If (ChartNumber > -1) Then
-                Chart4.Series.RemoveAt(ChartNumber)
+            SeriesIndex = ContainsSeriesForChart4("NodeID " & j + 3)
+            If (SeriesIndex > -1) Then
+                Chart4.Series.RemoveAt(SeriesIndex)
             End If
             SeriesName = ""
-            ChartNumber = -1
+            SeriesIndex = -1
         Next
         Chart1.Titles("Title2").Text = "Selected Data Point=None"
         Chart2.Titles("Title2").Text = "Selected Data Point=None"
@@ -948,7 +948,7 @@ Partial Class Graph_Freezer
                 Dim dp As DataPoint = result.Series.Points(result.PointIndex)
                 If dp IsNot Nothing Then
                     xvalue = DateTime.FromOADate(dp.XValue)
-                    Dim YValue As Double = dp.YValues(0).ToString
+                    Dim YValue As Double = dp.YValues(0)
                     Chart1.Titles("Title2").Text = "Selected Data Point=" & result.Series.Name & ";" & xvalue.ToString() & "; " & String.Format("{0:n2}", YValue)
                 End If
             End If
