@@ -182,10 +182,10 @@ Partial Class Default_Freezer
             Dim NodeDetail4 As String = ""
             ' A row covers four consecutive node IDs starting at its NodeID. The fourth one,
             ' NodeID + 3, is the door switch.
-            Dim NodeBase1 As String = GetNodeIDDelta(NodeID, Precision1, NodeDetail1)
-            Dim NodeBase2 As String = GetNodeIDDelta(NodeID + 1, Precision2, NodeDetail2)
-            Dim NodeBase3 As String = GetNodeIDDelta(NodeID + 2, Precision3, NodeDetail3)
-            Dim NodeBase4 As String = GetNodeIDDelta(NodeID + 3, Precision4, NodeDetail4)
+            Dim NodeDelta1 As Integer = GetNodeIDDelta(NodeID, Precision1, NodeDetail1)
+            Dim NodeDelta2 As Integer = GetNodeIDDelta(NodeID + 1, Precision2, NodeDetail2)
+            Dim NodeDelta3 As Integer = GetNodeIDDelta(NodeID + 2, Precision3, NodeDetail3)
+            Dim NodeDelta4 As Integer = GetNodeIDDelta(NodeID + 3, Precision4, NodeDetail4)
 
             'add these lines so msgs on row 0 for CS1 will refer to door switch vs. door propped
             'note: option digi or binary will determine here
@@ -322,7 +322,7 @@ Partial Class Default_Freezer
     ''' </summary>
     Private Function GetDuplicateData() As Boolean
         ' Start of the two-day window that the duplicate test looks at.
-        Dim today As DateTime = Now.AddDays(-2)
+        Dim startdate As DateTime = Now.AddDays(-2)
         Dim enddate As DateTime = Now
         Dim con As SqlConnection = Nothing
         Try
@@ -350,7 +350,7 @@ Partial Class Default_Freezer
             con.Open()
             Dim com As SqlCommand
             com = New SqlCommand(strSQL.ToString(), con)
-            com.Parameters.AddWithValue("@StartDate", today)
+            com.Parameters.AddWithValue("@StartDate", startdate)
             com.Parameters.AddWithValue("@EndDate", enddate)
             For i = 0 To NodeList.Count - 1
                 com.Parameters.AddWithValue("@NodeID" & i, NodeList(i))
